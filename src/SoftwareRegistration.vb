@@ -228,6 +228,8 @@ Public Class SoftwareRegistration
     End Function
 
     Public Function Check(requestKey As String, answerKey As String) As Boolean Implements IHDSoftReg.Check
+        _Requestkey = requestKey
+        _Answerkey = answerKey
         _IsOk = False
         _IsDateOk = False
         _IsKeysOk = False
@@ -554,6 +556,9 @@ Public Class SoftwareRegistration
             If code.Length <> answerKeyPassword.Length Then
                 Return False
             End If
+            For i As Integer = 0 To code.Length - 1
+                code(i) = Convert.ToByte(_GeneralKey.Substring(i * 2, 2), m_int_Const_Hexadezimal)
+            Next
 
             Dim Same_KeyWerte As Integer = 0
             While (Same_KeyWerte < code.Length) AndAlso (code(Same_KeyWerte) = answerKeyPassword(Same_KeyWerte))
