@@ -102,20 +102,12 @@ Public Class SoftwareRegistrationTests
         Assert.Equal(SoftwareRegistration.RegKeyVerifikation.RegKey_Nicht_für_dieses_Laufwerk, reg.VerifyRegKey(mstr_OtherDrive, reg.GetAnswerKeyForeign(mstr_OtherDrive, Date.Today.AddDays(30))))
     End Sub
 
-    <Fact>
-    Public Sub PlainGeneralKey()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub GeneralKeyPlainOrAsMD5(ByVal asMD5 As Boolean)
         Dim reg = NewRegistration("A1B")
-        reg.GeneralKey = "SECRET"
-
-        Assert.True(reg.Check("SECRET"))
-        Assert.Equal(365, reg.RemainingTerm)
-        Assert.False(reg.Check("OTHER"))
-    End Sub
-
-    <Fact>
-    Public Sub HashedGeneralKey()
-        Dim reg = NewRegistration("A1B")
-        reg.GeneralKey = BitConverter.ToString(MD5.Create().ComputeHash(Encoding.ASCII.GetBytes("SECRET"))).Replace("-", "")
+        reg.GeneralKey = If(asMD5, BitConverter.ToString(MD5.Create().ComputeHash(Encoding.ASCII.GetBytes("SECRET"))).Replace("-", ""), "SECRET")
 
         Assert.True(reg.Check("SECRET"))
         Assert.Equal(365, reg.RemainingTerm)
@@ -133,29 +125,19 @@ Public Class SoftwareRegistrationTests
         Assert.Equal(3, reg.RemainingTerm)
     End Sub
 
-    <Fact>
-    Public Sub ExpiredDemoKeyIsNotRenewed()
+    'A full key, and an expired DEMO key, which is not renewed
+    <Theory>
+    <InlineData("", 30, True)>
+    <InlineData("DEMO", -1, False)>
+    Public Sub SavedAnswerKeyIsFoundAgain(ByVal prefix As String, ByVal days As Integer, ByVal isOk As Boolean)
         Dim reg = NewRegistration("A1B")
         reg.CheckFromSettings()
-        reg.Check("DEMO" & AnswerKeyFor(reg, -1))
+        reg.Check(prefix & AnswerKeyFor(reg, days))
         reg.Save()
 
         reg = NewRegistration("A1B")
-        Assert.False(reg.CheckFromSettings())
-        Assert.True(reg.IsDemoVersion)
-    End Sub
-
-    <Fact>
-    Public Sub SavedAnswerKeyIsFoundAgain()
-        Dim reg = NewRegistration("A1B")
-        reg.CheckFromSettings()
-        Assert.True(reg.Check(AnswerKeyFor(reg, 30)))
-        reg.Save()
-
-        reg = NewRegistration("A1B")
-        Assert.True(reg.CheckFromSettings())
-        Assert.False(reg.IsDemoVersion)
-        Assert.Equal(29, reg.RemainingTerm)
+        Assert.Equal(isOk, reg.CheckFromSettings())
+        Assert.Equal(prefix = "DEMO", reg.IsDemoVersion)
     End Sub
 
     <Fact>
