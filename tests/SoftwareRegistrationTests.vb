@@ -1,9 +1,5 @@
-Imports System.IO
-Imports System.Security.Cryptography
-Imports System.Text
-Imports Xunit
-
-'Settings files go to a temporary folder (XDG_CONFIG_HOME is Mono's application data folder); the tests run at this machine.
+'Settings files go to a temporary folder (XDG_CONFIG_HOME is Mono's application data folder);
+'SSH_CONNECTION and SESSIONNAME are cleared, so that the tests run as at this machine.
 Public Class SoftwareRegistrationTests
     Implements IDisposable
 
