@@ -140,8 +140,9 @@ Public Class SoftwareRegistrationTests
     Public Sub OlderSingleAnswerKeyMovesUnderTheRequestKey()
         Dim reg = NewRegistration("A1B")
         Dim mstr_Answerkey As String = AnswerKeyFor(reg, 30)
+        Dim mstr_OlderFile As String = "<Settings><ProductKey><AnswerKey Value=""{0}"" /></ProductKey></Settings>"
         Directory.CreateDirectory(Path.GetDirectoryName(SettingsFile("SoftReg")))
-        File.WriteAllText(SettingsFile("SoftReg"), String.Format("<Settings><ProductKey><AnswerKey Value=""{0}"" /></ProductKey></Settings>", mstr_Answerkey))
+        File.WriteAllText(SettingsFile("SoftReg"), String.Format(mstr_OlderFile, mstr_Answerkey))
 
         Assert.True(reg.CheckFromSettings())
         Assert.False(reg.IsDemoVersion)
@@ -149,7 +150,7 @@ Public Class SoftwareRegistrationTests
         Assert.Null(mx_AnswerKey.Attribute("Value"))
         Assert.Equal(mstr_Answerkey, mx_AnswerKey.Element("SubKey").@Value)
 
-        File.WriteAllText(SettingsFile("SoftReg"), String.Format("<Settings><ProductKey><AnswerKey Value=""{0}"" /></ProductKey></Settings>", AnswerKeyFor(NewRegistration("C2D"), 30)))
+        File.WriteAllText(SettingsFile("SoftReg"), String.Format(mstr_OlderFile, AnswerKeyFor(NewRegistration("C2D"), 30)))
         reg = NewRegistration("A1B")
         Assert.True(reg.CheckFromSettings())
         Assert.True(reg.IsDemoVersion)
