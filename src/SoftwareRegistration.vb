@@ -270,14 +270,10 @@ Public Class SoftwareRegistration
     End Function
 
     Public Function CheckFromSettings(ByVal waitingPeriod As Integer) As Boolean Implements IHDSoftReg.CheckFromSettings
-        Dim blnLoadDefault As Boolean = True
-
         _Requestkey = GenerateRequestKey()
 
         If String.IsNullOrEmpty(ProgramName3rdParty) Then
-            If blnLoadDefault = True Then
-                SellaVia.SoftReg.Function.Internal.Setting.Load("")
-            End If
+            SellaVia.SoftReg.Function.Internal.Setting.Load("")
         Else
             SellaVia.SoftReg.Function.Internal.Setting.Load(ProgramName3rdParty)
         End If
@@ -321,13 +317,11 @@ Public Class SoftwareRegistration
                 SetWaitingPeriod(waitingPeriod)
             End If
         End If
-        Select Case _
-                If(String.IsNullOrEmpty(ProgramName3rdParty), 0, 1)
-            Case 0
-                Save()
-            Case 1
-                Save(SellaVia.SoftReg.Function.Internal.Setting.m_FileName)
-        End Select
+        If String.IsNullOrEmpty(ProgramName3rdParty) Then
+            Save()
+        Else
+            Save(SellaVia.SoftReg.Function.Internal.Setting.m_FileName)
+        End If
     End Sub
 
 #End Region
