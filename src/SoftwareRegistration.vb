@@ -595,13 +595,12 @@ Public Class SoftwareRegistration
 
     Public Function GetAnswerKeyForeign(ByVal foreignRequestKey As String, ByVal expirationDate As Date) As String
 
-        Dim mdt_ExpirationDate As Date = expirationDate
         foreignRequestKey = Replace(foreignRequestKey, "-", "", 1, -1, vbTextCompare)
 
-        Dim mint_Requestcheckdigit As Integer = Pruefsumme_Code(foreignRequestKey.Substring(0, foreignRequestKey.Length - 1))
-        Dim ts As TimeSpan = mdt_ExpirationDate.AddDays(-1) - m_StartDatum 'User darf auch noch am Ablaufdatum starten
+        Dim mint_RequestChecksum As Integer = Pruefsumme_Code(foreignRequestKey.Substring(0, foreignRequestKey.Length - 1))
+        Dim ts As TimeSpan = expirationDate.AddDays(-1) - m_StartDatum 'User darf auch noch am Ablaufdatum starten
 
-        Dim mstr_Answerkey As String = Convert.ToString(mint_Requestcheckdigit, m_int_Const_Hexadezimal).ToUpper()
+        Dim mstr_Answerkey As String = Convert.ToString(mint_RequestChecksum, m_int_Const_Hexadezimal).ToUpper()
         mstr_Answerkey += Convert.ToString(ts.Days, m_int_Const_Hexadezimal).ToUpper()
         mstr_Answerkey += Pruefzeichen_Code(mstr_Answerkey)
 
